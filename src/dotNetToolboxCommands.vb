@@ -725,8 +725,9 @@ Public Class dotNetToolboxCommands
         Dim foundCustomProperty As Boolean = False
         Dim strValue As String = ""
         For Each kvp1 As DictionaryEntry In dicProperty
-            ' Keys are unique in the dictionary, so at most one entry matches.
-            If kvp1.Key = strPropertySet Then
+            ' Keys are unique in the dictionary, so at most one entry matches. StringDictionary
+            ' keeps its keys in lower case, so the match ignores case.
+            If String.Compare(kvp1.Key, strPropertySet, True) = 0 Then
                 foundCustomProperty = True
                 strValue = kvp1.Value
             End If
@@ -1308,10 +1309,10 @@ Public Class dotNetToolboxCommands
             For nodeCount As Integer = 0 To hostGraph.NumNodes - 1
                 Dim xrNode As XrefGraphNode = hostGraph.GetXrefNode(nodeCount)
 
-                ' A missing xref is recorded as FileNotFound under the base node, nested or
-                ' not, and is not recursed into. Its path falls back to the xref name when the
-                ' block record has no path.
-                If IsNothing(xrNode.Database) Then
+                ' A missing xref is recorded as FileNotFound under the drawing that holds it,
+                ' and is not recursed into; a nested one is left to its own host file. Its path
+                ' falls back to the xref name when the block record has no path.
+                If IsNothing(xrNode.Database) And Not xrNode.IsNested Then
                     Dim strPath As String = ""
                     Dim acBlkTbl As BlockTable = t1.GetObject(db.BlockTableId, OpenMode.ForRead)
                     Dim acBlkTblRec As BlockTableRecord = t1.GetObject(xrNode.BlockTableRecordId, OpenMode.ForRead)
@@ -1324,7 +1325,7 @@ Public Class dotNetToolboxCommands
 
                     'add new node to list
                     Dim nodeBase As XrefNode = Nothing
-                    If gxrTree.Find(baseNodeName, nodeBase) Then
+                    If gxrTree.Find(drawingFilePath, nodeBase) Then
                         If Not nodeBase Is Nothing Then
                             Dim newNode As New XrefNode
                             newNode.mstrFullFileName = (strPath)
@@ -1343,7 +1344,7 @@ Public Class dotNetToolboxCommands
                             nodeBase.AddNewNode(newNode)
                         End If
                     End If
-                Else
+                ElseIf Not IsNothing(xrNode.Database) Then
                     'store relations for a future use
                     If Not xrNode.IsNested Then
                         ' relations keeps the first host seen for each direct xref file. Later
