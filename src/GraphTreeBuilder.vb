@@ -20,6 +20,7 @@ Public Class GraphTreeBuilder
         Public Children As New List(Of TreeNode)
         Public Box As System.Drawing.Rectangle
         Public SubtreeWidth As Integer
+        Public ChildrenWidth As Integer
     End Class
 
     Public Sub New(table As System.Data.DataTable)
@@ -32,6 +33,7 @@ Public Class GraphTreeBuilder
     ''' </summary>
     Public Function GenerateTree(width As Integer, height As Integer, rootNodeId As String, format As System.Drawing.Imaging.ImageFormat) As System.IO.Stream
         Dim root As TreeNode
+        mLevelHeights.Clear()
         Using measureBmp As New System.Drawing.Bitmap(1, 1), measure As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(measureBmp)
             root = BuildNode(mTable.Select("nodeID = '" & rootNodeId & "'")(0), 0, measure)
         End Using
@@ -67,15 +69,15 @@ Public Class GraphTreeBuilder
         If mLevelHeights.Count = depth Then mLevelHeights.Add(0)
         mLevelHeights(depth) = Math.Max(mLevelHeights(depth), node.Box.Height)
 
-        Dim childrenWidth As Integer = -Margin
+        node.ChildrenWidth = -Margin
         For Each childRow As System.Data.DataRow In mTable.Rows
             If childRow.Item("parentNodeID").ToString = row.Item("nodeID").ToString Then
                 Dim child As TreeNode = BuildNode(childRow, depth + 1, measure)
                 node.Children.Add(child)
-                childrenWidth += child.SubtreeWidth + Margin
+                node.ChildrenWidth += child.SubtreeWidth + Margin
             End If
         Next
-        node.SubtreeWidth = Math.Max(node.Box.Width, childrenWidth)
+        node.SubtreeWidth = Math.Max(node.Box.Width, node.ChildrenWidth)
         Return node
     End Function
 
@@ -88,8 +90,7 @@ Public Class GraphTreeBuilder
         node.Box.X = left + (node.SubtreeWidth - node.Box.Width) \ 2
         node.Box.Y = LevelTop(depth)
 
-        Dim childrenWidth As Integer = node.Children.Sum(Function(child) child.SubtreeWidth) + Margin * (node.Children.Count - 1)
-        Dim childLeft As Integer = left + (node.SubtreeWidth - childrenWidth) \ 2
+        Dim childLeft As Integer = left + (node.SubtreeWidth - node.ChildrenWidth) \ 2
         For Each child As TreeNode In node.Children
             Place(child, childLeft, depth + 1)
             childLeft += child.SubtreeWidth + Margin

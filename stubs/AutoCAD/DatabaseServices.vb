@@ -433,8 +433,9 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
         ''' <summary>A new bitmap read from a picture file of the drawing, or Nothing.</summary>
         Friend Function ReadPicture(path As String) As Bitmap
-            If path Is Nothing OrElse FindFile(path) = "" Then Return Nothing
-            Using picture As Image = Image.FromFile(FindFile(path))
+            Dim fullPath As String = If(path Is Nothing, "", FindFile(path))
+            If fullPath = "" Then Return Nothing
+            Using picture As Image = Image.FromFile(fullPath)
                 Return New Bitmap(picture)
             End Using
         End Function
