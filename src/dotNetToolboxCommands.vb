@@ -647,6 +647,8 @@ Public Class dotNetToolboxCommands
                 ' in the catch. Any tag not listed maps to "Prior AutoCAD R14".
                 Dim strHeader As String = myReader.ReadLine().Substring(0, 6)
                 Select Case strHeader
+                    Case "AC1032"
+                        Return "AutoCAD 2018"
                     Case "AC1027"
                         Return "AutoCAD 2013"
                     Case "AC1024"
@@ -1033,8 +1035,15 @@ Public Class dotNetToolboxCommands
             gxrTree = New XrefTree(acApp.DocumentManager.MdiActiveDocument.Name)
             Dim relations As New Dictionary(Of String, String)
             ' The host is passed as both file and base with bAddToTree False. The root is not
-            ' added a second time and only receives its thumbnail.
-            processXref(acApp.DocumentManager.MdiActiveDocument.Name, acApp.DocumentManager.MdiActiveDocument.Name, relations, False, New XrefBTRData)
+            ' added a second time and only receives its thumbnail. A scan that fails leaves no
+            ' tree behind, so the next xref command scans again.
+            Try
+                processXref(acApp.DocumentManager.MdiActiveDocument.Name, acApp.DocumentManager.MdiActiveDocument.Name, relations, False, New XrefBTRData)
+            Catch
+                gxrTree.Dispose()
+                gxrTree = Nothing
+                Throw
+            End Try
             ' Ids and depths are set only here. TreeToTable and the nesting-depth column read
             ' them, so Enumerate must follow any change to the tree.
             gxrTree.Enumerate()
@@ -1260,12 +1269,13 @@ Public Class dotNetToolboxCommands
         If IsNothing(db) Then
             'open drawing in background
             db = New Database(False, True)
-            ' The side database holds the file with no sharing until CloseInput at the end
-            ' releases it. The last argument is an empty password.
-            db.ReadDwgFile(drawingFilePath, FileOpenMode.OpenForReadAndWriteNoShare, False, "")
+            ' The side database reads the file and lets others read and write it until
+            ' CloseInput at the end releases it. The last argument is an empty password.
+            db.ReadDwgFile(drawingFilePath, FileOpenMode.OpenForReadAndAllShare, False, "")
             bIsClosed = True  ' we will free document copy
         End If
 
+        Try
         'init Node Root
         If bAddToTree Then
             ' Only child drawings are added here. The top call passes False because the root
@@ -1381,23 +1391,26 @@ Public Class dotNetToolboxCommands
             t1.Commit()
         End Using
 
+        Finally
         'Database is not in the model, close it for memory consumption reason
         If bIsClosed Then
-            ' Only a side database opened above is closed. An open document's database is left
-            ' alone.
+            ' Only a side database opened above is closed and disposed, also when the scan
+            ' fails. An open document's database is left alone.
             db.CloseInput(True)
+            db.Dispose()
         End If
+        End Try
     End Sub
 
     ''' <summary>
-    ''' Builds the shared block tree once per database file name. A later call for the same file
+    ''' Builds the shared block tree once per document name. A later call for the same document
     ''' returns the cached tree unchanged, so blocks added since then are not seen.
     ''' </summary>
     Public Shared Sub BuildBtrTree()
         'If it exists a former BTR tree, we check if it is not 
         '   for the current document
         If Not gbtrTree Is Nothing Then
-            If gbtrTree.mstrFileName.Equals(acApp.DocumentManager.MdiActiveDocument.Database.Filename) Then
+            If gbtrTree.mstrFileName.Equals(acApp.DocumentManager.MdiActiveDocument.Name) Then
                 Return
             Else
                 gbtrTree = Nothing
@@ -1407,7 +1420,7 @@ Public Class dotNetToolboxCommands
         If gbtrTree Is Nothing Then
             gbtrTree = New BlockTableRecTree
 
-            gbtrTree.mstrFileName = acApp.DocumentManager.MdiActiveDocument.Database.Filename
+            gbtrTree.mstrFileName = acApp.DocumentManager.MdiActiveDocument.Name
         End If
 
         Dim db As Database = acApp.DocumentManager.MdiActiveDocument.Database
@@ -1484,7 +1497,7 @@ Public Class dotNetToolboxCommands
         'params for bitmap
         Dim nFinalWd As Integer = 2 * margeExt + nMaxWd
         Dim nFinalHt As Integer = nFinalWd + wdName + wdCount
-        Dim nFinalHtTotal As Integer = (2 * margeExt + nMaxHt) * (gbtrTree.mlistBlockRec.Count)
+        Dim nFinalHtTotal As Integer = (2 * margeExt + nMaxHt) * (gbtrTree.mlistBlockRec.Count) + (2 * margeInt + nMaxHt) / 2
 
         Dim nRectHt As Integer = 2 * margeInt + nMaxHt
 
@@ -1559,7 +1572,7 @@ Public Class dotNetToolboxCommands
             yPos += nRectHt
         Next
 
-        bmp.Save("c:\test.bmp")
+        bmp.Save(CType(acApp.GetSystemVariable("ROAMABLEROOTPREFIX"), String) & DateTime.Now.Ticks.ToString() & ".bmp")
         Dim ntest As Integer = 3
     End Sub
 
@@ -1963,7 +1976,7 @@ Public Class dotNetToolboxCommands
         Dim db As Database = acApp.DocumentManager.MdiActiveDocument.Database
 
         'get all references in RasterImageDef.GetImageDictionary, fill List
-        Using db
+        ' The database is the active document's own, so it is not disposed here.
             Using t1 As Transaction = db.TransactionManager.StartTransaction()
                 ' A drawing without images has no image dictionary. The list then stays empty,
                 ' and the selection below has nothing to attach to.
@@ -2021,7 +2034,6 @@ Public Class dotNetToolboxCommands
 
                 Call t1.Dispose()
             End Using
-        End Using
 
         Return RetList
     End Function
@@ -2129,6 +2141,7 @@ Public Class dotNetToolboxCommands
                     rcEntry.Width = reducedWidth
                 End If
                 grp.DrawImage(bmpPreview, rcEntry)
+                bmpPreview.Dispose()
             Else
                 grp.DrawString("(not available)", arialfont, TextBrush, rcEntry, textformat)
             End If

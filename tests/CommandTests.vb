@@ -172,6 +172,9 @@ Public Class CommandTests
             Assert.True(Shows(bmp, Color.Red))
             Assert.True(Shows(bmp, Color.Blue))
         End Using
+        ' The drawing stays usable after the command.
+        AutoCADHost.Run("LAYOUTLIST")
+        Assert.Equal("1", Users3())
     End Sub
 
     <Fact>

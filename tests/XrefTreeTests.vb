@@ -76,9 +76,29 @@ Public Class XrefTreeTests
         Dim folder As String = NewFolder()
         RunOn(WriteDrawing(folder, "old.dwg", "AC1009"), "DWGVERSION")
         Assert.Equal("Prior AutoCAD R14", Users3())
+        RunOn(WriteDrawing(folder, "recent.dwg", "AC1032"), "DWGVERSION")
+        Assert.Equal("AutoCAD 2018", Users3())
         RunOn(WriteDrawing(folder, "short.dwg", "AC10"), "DWGVERSION")
         Assert.Equal("Error processing", Users3())
         Assert.Contains("ArgumentOutOfRangeException", Users4())
+    End Sub
+
+    <Fact>
+    Public Sub XrefScanReadsFilesOthersHoldAndRetriesAFailedScan()
+        Dim folder As String = NewFolder()
+        Dim xref As String = WriteDrawing(folder, "a.dwg", "AC1027")
+        ' Another program reading the xref does not stop the scan.
+        Using reader As New FileStream(xref, FileMode.Open, FileAccess.Read, FileShare.Read)
+            RunOn(WriteDrawing(folder, "host.dwg", "AC1027", "XREF A a.dwg", "INSERT A"), "XrefNodeCount")
+            Assert.Equal("1", Users3())
+        End Using
+        ' A scan that failed while another program held the xref is done again once it is free.
+        Dim other As String = WriteDrawing(folder, "other.dwg", "AC1027", "XREF A a.dwg", "INSERT A")
+        Using writer As New FileStream(xref, FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+            RunOn(other, "XrefNodeCount")
+        End Using
+        RunOn(other, "XrefNodeCount")
+        Assert.Equal("1", Users3())
     End Sub
 
     <Fact>

@@ -14,7 +14,8 @@ Namespace Autodesk.AutoCAD.ApplicationServices
         Friend Sub New(fileName As String)
             Name = fileName
             Database = New DatabaseServices.Database(False, True)
-            Database.ReadDwgFile(fileName, FileOpenMode.OpenForReadAndWriteNoShare, False, "")
+            Database.ReadDwgFile(fileName, FileOpenMode.OpenForReadAndAllShare, False, "")
+            Database.CloseInput(True)
             Editor = New EditorInput.Editor(Database)
         End Sub
     End Class

@@ -11,7 +11,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
     End Enum
 
     Public Enum FileOpenMode
-        OpenForReadAndWriteNoShare = 1
+        OpenForReadAndWriteNoShare = 2
+        OpenForReadAndAllShare = 3
     End Enum
 
     Public Enum XrefStatus
@@ -379,6 +380,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Friend ImageDictionary As DBDictionary
         Private mThumbnailFile As String
         Private mNextHandle As Long = 1
+        Private mInput As FileStream
 
         Public ReadOnly Property TransactionManager As New TransactionManager
         Public ReadOnly Property SummaryInfo As New DatabaseSummaryInfo
@@ -444,10 +446,15 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Return BlockTable(name).Target
         End Function
 
-        ''' <summary>Reads the plain text drawing file that stands in for DWG (see README.md).</summary>
+        ''' <summary>
+        ''' Reads the plain text drawing file that stands in for DWG (see README.md). The file stays
+        ''' open, read-write and unshared or read-only and shared as the mode asks, until CloseInput.
+        ''' </summary>
         Public Sub ReadDwgFile(fileName As String, mode As FileOpenMode, allowCPConversion As Boolean, password As String)
             _Filename = IO.Path.GetFullPath(fileName)
-            For Each line As String In File.ReadAllLines(_Filename).Skip(1)
+            Dim noShare As Boolean = mode = FileOpenMode.OpenForReadAndWriteNoShare
+            mInput = New FileStream(_Filename, FileMode.Open, If(noShare, FileAccess.ReadWrite, FileAccess.Read), If(noShare, FileShare.None, FileShare.ReadWrite))
+            For Each line As String In New StreamReader(mInput).ReadToEnd().Split({vbCrLf, vbLf}, StringSplitOptions.None).Skip(1)
                 Dim words As String() = line.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
                 If words.Length = 0 Then Continue For
                 Dim owner As String = If(words.Length > 2, words(2), BlockTableRecord.ModelSpace)
@@ -490,7 +497,8 @@ Namespace Autodesk.AutoCAD.DatabaseServices
                 xref.XrefStatus = XrefStatus.FileNotFound
                 If fullPath <> "" Then
                     xref.XrefDatabase = New Database(False, True)
-                    xref.XrefDatabase.ReadDwgFile(fullPath, FileOpenMode.OpenForReadAndWriteNoShare, False, "")
+                    xref.XrefDatabase.ReadDwgFile(fullPath, FileOpenMode.OpenForReadAndAllShare, False, "")
+                    xref.XrefDatabase.CloseInput(True)
                     xref.XrefDatabase.ResolveXrefs(useThreadEngine, doNewOnly)
                     xref.XrefStatus = If(xref.GetBlockReferenceIds(True, False).Count = 0, XrefStatus.Unreferenced, XrefStatus.Resolved)
                 End If
@@ -518,12 +526,15 @@ Namespace Autodesk.AutoCAD.DatabaseServices
             Next
         End Sub
 
-        ''' <summary>Frees nothing: a document may still use this database.</summary>
+        ''' <summary>Closes the drawing file; what was read stays.</summary>
         Public Sub CloseInput(closeFile As Boolean)
+            mInput?.Dispose()
         End Sub
 
-        ''' <summary>Frees nothing: a document may still use this database.</summary>
+        ''' <summary>Closes the drawing file and ends the database: a later transaction on it fails.</summary>
         Public Sub Dispose() Implements IDisposable.Dispose
+            CloseInput(True)
+            _TransactionManager = Nothing
         End Sub
     End Class
 End Namespace
