@@ -814,7 +814,7 @@ Public Class dotNetToolboxCommands
 
         ' Text
         Dim fontHeight As Integer = 8
-        Dim arialfont As New System.Drawing.Font("verdana", fontHeight)
+        Dim regularfont As New System.Drawing.Font("verdana", fontHeight)
         Dim boldfont As New System.Drawing.Font("verdana", fontHeight, System.Drawing.FontStyle.Bold)
         Dim TextBrush As New System.Drawing.SolidBrush(textColor)
         Dim TextEmptyImageBrush As New System.Drawing.SolidBrush(System.Drawing.Color.DarkGray)
@@ -883,7 +883,7 @@ Public Class dotNetToolboxCommands
                 rc.Y = yPos
                 rc.Width = widthImg
                 rc.Height = heightImg
-                grp.DrawString("(not available)", arialfont, TextBrush, rc, textformat)
+                grp.DrawString("(not available)", regularfont, TextBrush, rc, textformat)
             End If
 
             xPos += widthImg
@@ -926,16 +926,16 @@ Public Class dotNetToolboxCommands
         Dim db As Database = HostApplicationServices.WorkingDatabase
         Using tr As Transaction = db.TransactionManager.StartTransaction()
             Try
-                Dim ia1 As New MText
-                ia1.Contents = "Hello World!!"
+                Dim acMText As New MText
+                acMText.Contents = "Hello World!!"
 
                 ' Get the block table from the drawing
                 Dim bt As BlockTable = tr.GetObject(db.BlockTableId, OpenMode.ForRead)
 
                 ' Add the new object to the block table record and the transaction
                 Dim btr As BlockTableRecord = tr.GetObject(bt(BlockTableRecord.ModelSpace), OpenMode.ForWrite)
-                btr.AppendEntity(ia1)
-                tr.AddNewlyCreatedDBObject(ia1, True)
+                btr.AppendEntity(acMText)
+                tr.AddNewlyCreatedDBObject(acMText, True)
 
                 ' Save the new object to the database
                 tr.Commit()
@@ -1496,7 +1496,7 @@ Public Class dotNetToolboxCommands
 
         'params for bitmap
         Dim nFinalWd As Integer = 2 * margeExt + nMaxWd
-        Dim nFinalHt As Integer = nFinalWd + wdName + wdCount
+        Dim nFinalWdTotal As Integer = nFinalWd + wdName + wdCount
         Dim nFinalHtTotal As Integer = (2 * margeExt + nMaxHt) * (gbtrTree.mlistBlockRec.Count) + (2 * margeInt + nMaxHt) / 2
 
         Dim nRectHt As Integer = 2 * margeInt + nMaxHt
@@ -1510,7 +1510,7 @@ Public Class dotNetToolboxCommands
 
         ' Text
         Dim fontHeight As Integer = 8
-        Dim arialfont As New System.Drawing.Font("verdana", fontHeight)
+        Dim regularfont As New System.Drawing.Font("verdana", fontHeight)
         Dim boldfont As New System.Drawing.Font("verdana", fontHeight, System.Drawing.FontStyle.Bold)
         Dim TextBrush As New System.Drawing.SolidBrush(textColor)
         Dim TextEmptyImageBrush As New System.Drawing.SolidBrush(System.Drawing.Color.DarkGray)
@@ -1524,7 +1524,7 @@ Public Class dotNetToolboxCommands
         textformat.Alignment = System.Drawing.StringAlignment.Center 'needed to center text
         textformat.LineAlignment = System.Drawing.StringAlignment.Center 'needed to center text
 
-        Dim bmp = New System.Drawing.Bitmap(nFinalHt, nFinalHtTotal)
+        Dim bmp = New System.Drawing.Bitmap(nFinalWdTotal, nFinalHtTotal)
         Dim grp = System.Drawing.Graphics.FromImage(bmp)
 
         grp.Clear(System.Drawing.Color.White)
@@ -1561,12 +1561,12 @@ Public Class dotNetToolboxCommands
 
             xPos += nFinalWd
             rect = New System.Drawing.Rectangle(xPos, yPos, wdName, nRectHt)
-            grp.DrawString(BtrChild.mstrBlockName, arialfont, TextBrush, rect, textformat)
+            grp.DrawString(BtrChild.mstrBlockName, regularfont, TextBrush, rect, textformat)
             grp.DrawRectangle(OutLine3mPen, rect)
 
             xPos += wdName
             rect = New System.Drawing.Rectangle(xPos, yPos, wdCount, nRectHt)
-            grp.DrawString(BtrChild.nReferenceCount.ToString, arialfont, TextBrush, rect, textformat)
+            grp.DrawString(BtrChild.nReferenceCount.ToString, regularfont, TextBrush, rect, textformat)
             grp.DrawRectangle(OutLine3mPen, rect)
 
             yPos += nRectHt
@@ -2054,7 +2054,7 @@ Public Class dotNetToolboxCommands
 
         ' Text
         Dim fontHeight As Integer = 8
-        Dim arialfont As New System.Drawing.Font("verdana", fontHeight)
+        Dim regularfont As New System.Drawing.Font("verdana", fontHeight)
         Dim boldfont As New System.Drawing.Font("verdana", fontHeight, System.Drawing.FontStyle.Bold)
         Dim TextBrush As New System.Drawing.SolidBrush(textColor)
         Dim TextEmptyImageBrush As New System.Drawing.SolidBrush(System.Drawing.Color.DarkGray)
@@ -2143,7 +2143,7 @@ Public Class dotNetToolboxCommands
                 grp.DrawImage(bmpPreview, rcEntry)
                 bmpPreview.Dispose()
             Else
-                grp.DrawString("(not available)", arialfont, TextBrush, rcEntry, textformat)
+                grp.DrawString("(not available)", regularfont, TextBrush, rcEntry, textformat)
             End If
 
             xPos += 250
@@ -2155,9 +2155,9 @@ Public Class dotNetToolboxCommands
             xPos += 250
             rcEntry = New System.Drawing.Rectangle(xPos, yPos, 250, 150)
             If kvpImage.Value.mbFound Then
-                grp.DrawString(System.IO.Path.GetDirectoryName(kvpImage.Value.mstrFullFileName), arialfont, TextBrush, rcEntry, textformat)
+                grp.DrawString(System.IO.Path.GetDirectoryName(kvpImage.Value.mstrFullFileName), regularfont, TextBrush, rcEntry, textformat)
             Else
-                grp.DrawString(System.IO.Path.GetDirectoryName(kvpImage.Value.mstrSourceFile), arialfont, TextBrush, rcEntry, textformat)
+                grp.DrawString(System.IO.Path.GetDirectoryName(kvpImage.Value.mstrSourceFile), regularfont, TextBrush, rcEntry, textformat)
             End If
             grp.DrawRectangle(OutLine3mPen, rcEntry)
 
@@ -2241,19 +2241,19 @@ Public Class dotNetToolboxCommands
         Next
 
         'retrieve preview (from source and from model file
-        Dim fileName As String = ""
+        Dim strResults As String = ""
         Dim bmpPreview As System.Drawing.Bitmap = GfxGetImagesPreview(lstImageData)
         If Not bmpPreview Is Nothing Then
             ' Save image in RoamableRootFolder + current time (to avoid name collision)
             Dim imgFilename As String = CType(acApp.GetSystemVariable("ROAMABLEROOTPREFIX"), String)
             imgFilename += DateTime.Now.Ticks.ToString() & ".bmp"
             bmpPreview.Save(imgFilename, System.Drawing.Imaging.ImageFormat.Bmp)
-            fileName += "<imagepath>" & imgFilename & "</imagepath>"
+            strResults += "<imagepath>" & imgFilename & "</imagepath>"
         End If
-        fileName += "<datatable>" & str & "</datatable><handle>" & EntityHandle & "</handle>"
+        strResults += "<datatable>" & str & "</datatable><handle>" & EntityHandle & "</handle>"
 
         acApp.SetSystemVariable("USERS3", lstImageData.Count.ToString)
-        acApp.SetSystemVariable("USERS4", fileName)
+        acApp.SetSystemVariable("USERS4", strResults)
     End Sub
 
     <CommandMethod("ImageAbsPathRefCount")>
@@ -2711,10 +2711,9 @@ Public Class dotNetToolboxCommands
             Dim nRectHt As Integer = 2 * margeInt + nMaxHt
             ' The floating division is rounded to even on storing: an nRectHt of 121 gives 60.
             Dim headHt As Integer = nRectHt / 2
-            ' nFinalHt is used as the bitmap width. With previews up to 100 x 80, nFinalWd is
-            ' 140, nRectHt 120 and headHt 60. The width is 140 + 200 + 100 = 440, and the
-            ' height is 120 per row plus 60.
-            Dim nFinalHt As Integer = nFinalWd + wdName + wdCount
+            ' With previews up to 100 x 80, nFinalWd is 140, nRectHt 120 and headHt 60. The width
+            ' is 140 + 200 + 100 = 440, and the height is 120 per row plus 60.
+            Dim nFinalWdTotal As Integer = nFinalWd + wdName + wdCount
             Dim nFinalHtTotal As Integer = (2 * margeInt + nMaxHt) * (lstBlockName.Count) + headHt
 
             'start drawing
@@ -2726,7 +2725,7 @@ Public Class dotNetToolboxCommands
 
             ' Text
             Dim fontHeight As Integer = 8
-            Dim arialfont As New System.Drawing.Font("verdana", fontHeight)
+            Dim regularfont As New System.Drawing.Font("verdana", fontHeight)
             Dim boldfont As New System.Drawing.Font("verdana", fontHeight, System.Drawing.FontStyle.Bold)
             Dim TextBrush As New System.Drawing.SolidBrush(textColor)
             Dim TextEmptyImageBrush As New System.Drawing.SolidBrush(System.Drawing.Color.DarkGray)
@@ -2740,7 +2739,7 @@ Public Class dotNetToolboxCommands
             textformat.Alignment = System.Drawing.StringAlignment.Center 'needed to center text
             textformat.LineAlignment = System.Drawing.StringAlignment.Center 'needed to center text
 
-            Dim bmp = New System.Drawing.Bitmap(nFinalHt, nFinalHtTotal)
+            Dim bmp = New System.Drawing.Bitmap(nFinalWdTotal, nFinalHtTotal)
             Dim grp = System.Drawing.Graphics.FromImage(bmp)
 
             grp.Clear(System.Drawing.Color.White)
@@ -2778,12 +2777,12 @@ Public Class dotNetToolboxCommands
 
                 xPos += nFinalWd
                 rect = New System.Drawing.Rectangle(xPos, yPos, wdName, nRectHt)
-                grp.DrawString(btrData.mstrBlockName, arialfont, TextBrush, rect, textformat)
+                grp.DrawString(btrData.mstrBlockName, regularfont, TextBrush, rect, textformat)
                 grp.DrawRectangle(OutLine3mPen, rect)
 
                 xPos += wdName
                 rect = New System.Drawing.Rectangle(xPos, yPos, wdCount, nRectHt)
-                grp.DrawString(btrData.nReferenceCount.ToString, arialfont, TextBrush, rect, textformat)
+                grp.DrawString(btrData.nReferenceCount.ToString, regularfont, TextBrush, rect, textformat)
                 grp.DrawRectangle(OutLine3mPen, rect)
 
                 yPos += nRectHt
