@@ -229,12 +229,9 @@ Public Class dotNetToolboxCommands
 
             If Not mbmpThumbnail Is Nothing Then
                 Using ms As New System.IO.MemoryStream
-                    Dim img As Object
-
                     ' Thumbnails go into the byte-array column as GIF-encoded bytes.
                     mbmpThumbnail.Save(ms, System.Drawing.Imaging.ImageFormat.Gif)
-                    img = ms.ToArray()
-                    dataRowItem.Item("thumbnail") = img
+                    dataRowItem.Item("thumbnail") = ms.ToArray()
                 End Using
             End If
 
@@ -328,8 +325,7 @@ Public Class dotNetToolboxCommands
         Public Function GetXrefNodeCount() As Integer
             ' AddXrefCount counts the root too, so one is taken off: a tree holding only the
             ' root gives 0.
-            Dim iValue As Integer = rootNode.AddXrefCount(0)
-            Return iValue - 1
+            Return rootNode.AddXrefCount(0) - 1
         End Function
 
         ''' <summary>
@@ -463,7 +459,7 @@ Public Class dotNetToolboxCommands
         ''' nCurrentDepth. A leaf called with 1 returns 1, and a node with a leaf child returns
         ''' 2.
         ''' </summary>
-        Public Function GetNestingDepth(nCurrentDepth As Integer) As Object
+        Public Function GetNestingDepth(nCurrentDepth As Integer) As Integer
             If mlstChild Is Nothing Then Return nCurrentDepth
 
             Dim nMaxDepth As Integer = nCurrentDepth
@@ -976,8 +972,7 @@ Public Class dotNetToolboxCommands
     Public Shared Function GetModelThumb(db As Database) As System.Drawing.Bitmap
         Using tr As Transaction = db.TransactionManager.StartTransaction()
             If db.ThumbnailBitmap IsNot Nothing Then
-                Dim mgdBmp As System.Drawing.Bitmap = db.ThumbnailBitmap
-                Return mgdBmp
+                Return db.ThumbnailBitmap
             End If
 
             ' If not found, we try to get it from the Model layout
@@ -1286,7 +1281,7 @@ Public Class dotNetToolboxCommands
             If gxrTree.Find(baseNodeName, nodeBase) Then
                 If Not nodeBase Is Nothing Then
                     Dim newNode As New XrefNode
-                    newNode.mstrFullFileName = (drawingFilePath)
+                    newNode.mstrFullFileName = drawingFilePath
                     newNode.mbmpThumbnail = GetModelThumb(db)
                     newNode.mbtrData = btrData
 
@@ -1308,12 +1303,10 @@ Public Class dotNetToolboxCommands
         ' The graph is taken with True so unresolved entries appear in it too.
         Using t1 As Transaction = db.TransactionManager.StartTransaction()
             Dim hostGraph As XrefGraph = db.GetHostDwgXrefGraph(True)
-            Dim rootNode As GraphNode = hostGraph.RootNode
 
             ' We've retrieved the graph, now let's extract the
             ' XrefGraphNodes from it, along with the associated
             ' BlockTableRecord objects.
-            Dim nGraphNumNodes As Integer = hostGraph.NumNodes
             ' Each graph node is either missing (no Database) or loaded. One of the loaded
             ' nodes is the scanned drawing itself, which the file name check below leaves out.
             For nodeCount As Integer = 0 To hostGraph.NumNodes - 1
@@ -1324,7 +1317,6 @@ Public Class dotNetToolboxCommands
                 ' falls back to the xref name when the block record has no path.
                 If IsNothing(xrNode.Database) And Not xrNode.IsNested Then
                     Dim strPath As String = ""
-                    Dim acBlkTbl As BlockTable = t1.GetObject(db.BlockTableId, OpenMode.ForRead)
                     Dim acBlkTblRec As BlockTableRecord = t1.GetObject(xrNode.BlockTableRecordId, OpenMode.ForRead)
                     If Not acBlkTblRec Is Nothing Then
                         strPath = acBlkTblRec.PathName
@@ -1338,7 +1330,7 @@ Public Class dotNetToolboxCommands
                     If gxrTree.Find(drawingFilePath, nodeBase) Then
                         If Not nodeBase Is Nothing Then
                             Dim newNode As New XrefNode
-                            newNode.mstrFullFileName = (strPath)
+                            newNode.mstrFullFileName = strPath
                             newNode.mbmpThumbnail = Nothing
 
                             Dim missingData As New XrefBTRData
@@ -1383,7 +1375,7 @@ Public Class dotNetToolboxCommands
 
                         ' This drawing is passed as the base node, so the child lands under
                         ' the node just created for it.
-                        processXref(xrNode.Database.Filename, drawingFilePath, relations, Not (xrNode.IsNested), childData)
+                        processXref(xrNode.Database.Filename, drawingFilePath, relations, Not xrNode.IsNested, childData)
                     End If
                 End If
             Next nodeCount
@@ -1573,7 +1565,6 @@ Public Class dotNetToolboxCommands
         Next
 
         bmp.Save(CType(acApp.GetSystemVariable("ROAMABLEROOTPREFIX"), String) & DateTime.Now.Ticks.ToString() & ".bmp")
-        Dim ntest As Integer = 3
     End Sub
 
     <CommandMethod("TotalBlockCount")>
@@ -1766,14 +1757,6 @@ Public Class dotNetToolboxCommands
                     ' Selects blocks whose definitions contain block references, whether or
                     ' not the block itself is inserted.
                     If Not BtrChild.mlstChild Is Nothing Then 'test is different from nReferenceCount>0
-                        'prepare data for datatable
-                        Dim bIndirect As Boolean = False
-                        If BtrChild.mnIndirectReferenceCount <> BtrChild.nReferenceCount Then bIndirect = True  'Xref with parent previously deleted
-                        Dim bUnattached As Boolean = False
-                        If BtrChild.nReferenceCount = 0 Then bUnattached = True ' block instance deleted previously
-                        Dim bparentOrphan As Boolean = True ' the parent node exists (to find)
-
-
                         If nCurrentResCount = 0 Then
                             strNameList = BtrChild.mstrBlockName
                         Else
@@ -1983,7 +1966,6 @@ Public Class dotNetToolboxCommands
                 If RasterImageDef.GetImageDictionary(db).IsNull Then
                     'no image definition dictionary
                 Else
-                    Dim rasterImageDefDictionary As New Dictionary(Of ObjectId, RasterImageDef)()
                     Dim imgDefiDictionary As DBDictionary = t1.GetObject(RasterImageDef.GetImageDictionary(db), OpenMode.ForRead)
 
                     For Each imgDefi As DBDictionaryEntry In imgDefiDictionary
@@ -2031,8 +2013,6 @@ Public Class dotNetToolboxCommands
                 End If
 
                 t1.Commit()
-
-                Call t1.Dispose()
             End Using
 
         Return RetList
@@ -2585,7 +2565,6 @@ Public Class dotNetToolboxCommands
             If lstBlockName.Count = 0 Then Return Nothing
 
             Dim lstEquivalentImg As New List(Of System.Drawing.Bitmap)
-            Dim ListSearch As List(Of String) = lstBlockName
             For Each lsbStr As String In lstBlockName
                 Dim lsbElement As BlockTabRecData = GetBtrNodeByName(lsbStr)
                 ' Every listed name must exist in the tree, because the lookup result is used
@@ -2596,7 +2575,7 @@ Public Class dotNetToolboxCommands
                     'parent element is always a reference block
                     'is current block searched as child of a referenced block
                     Dim bOrphanBlock As Boolean = True
-                    For Each blockRefStr As String In ListSearch
+                    For Each blockRefStr As String In lstBlockName
                         ' Every listed name is tried as a parent, since a parent may come
                         ' after its child in the list.
                         If IsChildOf(blockRefStr, lsbStr) Then bOrphanBlock = False
@@ -2619,14 +2598,10 @@ Public Class dotNetToolboxCommands
                         Dim imgPreview As System.Drawing.Image = GetBtrNodeImageByName(strBlockItem)
                         If Not imgPreview Is Nothing Then
                             Dim ms As System.IO.MemoryStream = New System.IO.MemoryStream
-                            Dim byteArray As [Byte]()
 
                             imgPreview.Save(ms, System.Drawing.Imaging.ImageFormat.Gif)
-                            byteArray = ms.ToArray()
-                            dtr.Item("thumbnail") = byteArray
+                            dtr.Item("thumbnail") = ms.ToArray()
                             ms.Close()
-                            ms = Nothing
-                            imgPreview = Nothing
                         End If
 
                     Next

@@ -288,12 +288,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         End Sub
     End Class
 
-    Public Class GraphNode
-    End Class
-
     Public Class XrefGraphNode
-        Inherits GraphNode
-
         Public ReadOnly Property Database As Database
         Public ReadOnly Property Name As String
         Public ReadOnly Property BlockTableRecordId As ObjectId
@@ -311,12 +306,6 @@ Namespace Autodesk.AutoCAD.DatabaseServices
 
     Public Class XrefGraph
         Friend ReadOnly Nodes As New List(Of XrefGraphNode)
-
-        Public ReadOnly Property RootNode As GraphNode
-            Get
-                Return Nodes(0)
-            End Get
-        End Property
 
         Public ReadOnly Property NumNodes As Integer
             Get
