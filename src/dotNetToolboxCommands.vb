@@ -2090,7 +2090,7 @@ Public Class dotNetToolboxCommands
         For Each kvpImage As KeyValuePair(Of String, ImageRefData) In lstImageData
             xPos = 0
             'first column
-            Dim rcEntry As System.Drawing.Rectangle = New System.Drawing.Rectangle(xPos, yPos, 250, 150)
+            Dim rcEntry As System.Drawing.Rectangle = New System.Drawing.Rectangle(xPos, yPos, 250, heightImg)
             grp.DrawRectangle(OutLine3mPen, rcEntry)
             If kvpImage.Value.mbFound Then
                 rcEntry = New System.Drawing.Rectangle
@@ -2128,12 +2128,12 @@ Public Class dotNetToolboxCommands
 
             xPos += 250
 
-            rcEntry = New System.Drawing.Rectangle(xPos, yPos, 250, 150)
+            rcEntry = New System.Drawing.Rectangle(xPos, yPos, 250, heightImg)
             grp.DrawString(System.IO.Path.GetFileName(kvpImage.Value.mstrSourceFile), boldfont, TextBrush, rcEntry, textformat)
             grp.DrawRectangle(OutLine3mPen, rcEntry)
 
             xPos += 250
-            rcEntry = New System.Drawing.Rectangle(xPos, yPos, 250, 150)
+            rcEntry = New System.Drawing.Rectangle(xPos, yPos, 250, heightImg)
             If kvpImage.Value.mbFound Then
                 grp.DrawString(System.IO.Path.GetDirectoryName(kvpImage.Value.mstrFullFileName), regularfont, TextBrush, rcEntry, textformat)
             Else
