@@ -1271,126 +1271,126 @@ Public Class dotNetToolboxCommands
         End If
 
         Try
-        'init Node Root
-        If bAddToTree Then
-            ' Only child drawings are added here. The top call passes False because the root
-            ' node already exists for the host. The new node goes under the first node whose
-            ' full name matches baseNodeName, ignoring case, so the parent must be in the tree
-            ' before its child's drawing is scanned.
-            Dim nodeBase As XrefNode = Nothing
-            If gxrTree.Find(baseNodeName, nodeBase) Then
-                If Not nodeBase Is Nothing Then
-                    Dim newNode As New XrefNode
-                    newNode.mstrFullFileName = drawingFilePath
-                    newNode.mbmpThumbnail = GetModelThumb(db)
-                    newNode.mbtrData = btrData
+            'init Node Root
+            If bAddToTree Then
+                ' Only child drawings are added here. The top call passes False because the root
+                ' node already exists for the host. The new node goes under the first node whose
+                ' full name matches baseNodeName, ignoring case, so the parent must be in the tree
+                ' before its child's drawing is scanned.
+                Dim nodeBase As XrefNode = Nothing
+                If gxrTree.Find(baseNodeName, nodeBase) Then
+                    If Not nodeBase Is Nothing Then
+                        Dim newNode As New XrefNode
+                        newNode.mstrFullFileName = drawingFilePath
+                        newNode.mbmpThumbnail = GetModelThumb(db)
+                        newNode.mbtrData = btrData
 
-                    nodeBase.AddNewNode(newNode)
+                        nodeBase.AddNewNode(newNode)
+                    End If
                 End If
             End If
-        End If
 
-        ' When the scan starts at the host itself, its thumbnail goes on the root and no new
-        ' node is made.
-        If drawingFilePath.Equals(baseNodeName) Then
-            gxrTree.rootNode.mbmpThumbnail = GetModelThumb(db)
-        End If
+            ' When the scan starts at the host itself, its thumbnail goes on the root and no new
+            ' node is made.
+            If drawingFilePath.Equals(baseNodeName) Then
+                gxrTree.rootNode.mbmpThumbnail = GetModelThumb(db)
+            End If
 
-        'iterate xref
-        db.ResolveXrefs(True, False)
+            'iterate xref
+            db.ResolveXrefs(True, False)
 
-        ' Xrefs were resolved just above, so the graph built here carries current statuses.
-        ' The graph is taken with True so unresolved entries appear in it too.
-        Using t1 As Transaction = db.TransactionManager.StartTransaction()
-            Dim hostGraph As XrefGraph = db.GetHostDwgXrefGraph(True)
+            ' Xrefs were resolved just above, so the graph built here carries current statuses.
+            ' The graph is taken with True so unresolved entries appear in it too.
+            Using t1 As Transaction = db.TransactionManager.StartTransaction()
+                Dim hostGraph As XrefGraph = db.GetHostDwgXrefGraph(True)
 
-            ' We've retrieved the graph, now let's extract the
-            ' XrefGraphNodes from it, along with the associated
-            ' BlockTableRecord objects.
-            ' Each graph node is either missing (no Database) or loaded. One of the loaded
-            ' nodes is the scanned drawing itself, which the file name check below leaves out.
-            For nodeCount As Integer = 0 To hostGraph.NumNodes - 1
-                Dim xrNode As XrefGraphNode = hostGraph.GetXrefNode(nodeCount)
+                ' We've retrieved the graph, now let's extract the
+                ' XrefGraphNodes from it, along with the associated
+                ' BlockTableRecord objects.
+                ' Each graph node is either missing (no Database) or loaded. One of the loaded
+                ' nodes is the scanned drawing itself, which the file name check below leaves out.
+                For nodeCount As Integer = 0 To hostGraph.NumNodes - 1
+                    Dim xrNode As XrefGraphNode = hostGraph.GetXrefNode(nodeCount)
 
-                ' A missing xref is recorded as FileNotFound under the drawing that holds it,
-                ' and is not recursed into; a nested one is left to its own host file. Its path
-                ' falls back to the xref name when the block record has no path.
-                If IsNothing(xrNode.Database) And Not xrNode.IsNested Then
-                    Dim strPath As String = ""
-                    Dim acBlkTblRec As BlockTableRecord = t1.GetObject(xrNode.BlockTableRecordId, OpenMode.ForRead)
-                    If Not acBlkTblRec Is Nothing Then
-                        strPath = acBlkTblRec.PathName
-                    End If
-                    If Len(strPath) = 0 Then
-                        strPath = xrNode.Name
-                    End If
+                    ' A missing xref is recorded as FileNotFound under the drawing that holds it,
+                    ' and is not recursed into; a nested one is left to its own host file. Its path
+                    ' falls back to the xref name when the block record has no path.
+                    If IsNothing(xrNode.Database) And Not xrNode.IsNested Then
+                        Dim strPath As String = ""
+                        Dim acBlkTblRec As BlockTableRecord = t1.GetObject(xrNode.BlockTableRecordId, OpenMode.ForRead)
+                        If Not acBlkTblRec Is Nothing Then
+                            strPath = acBlkTblRec.PathName
+                        End If
+                        If Len(strPath) = 0 Then
+                            strPath = xrNode.Name
+                        End If
 
-                    'add new node to list
-                    Dim nodeBase As XrefNode = Nothing
-                    If gxrTree.Find(drawingFilePath, nodeBase) Then
-                        If Not nodeBase Is Nothing Then
-                            Dim newNode As New XrefNode
-                            newNode.mstrFullFileName = strPath
-                            newNode.mbmpThumbnail = Nothing
+                        'add new node to list
+                        Dim nodeBase As XrefNode = Nothing
+                        If gxrTree.Find(drawingFilePath, nodeBase) Then
+                            If Not nodeBase Is Nothing Then
+                                Dim newNode As New XrefNode
+                                newNode.mstrFullFileName = strPath
+                                newNode.mbmpThumbnail = Nothing
 
-                            Dim missingData As New XrefBTRData
-                            missingData.mstrPath = strPath
-                            missingData.mxrefStatus = XrefStatus.FileNotFound
-                            If Not acBlkTblRec Is Nothing Then
-                                ' Only direct inserts are collected (first argument True), and
-                                ' these are the handles reported later.
-                                missingData.mrefIds = acBlkTblRec.GetBlockReferenceIds(True, False)
+                                Dim missingData As New XrefBTRData
+                                missingData.mstrPath = strPath
+                                missingData.mxrefStatus = XrefStatus.FileNotFound
+                                If Not acBlkTblRec Is Nothing Then
+                                    ' Only direct inserts are collected (first argument True), and
+                                    ' these are the handles reported later.
+                                    missingData.mrefIds = acBlkTblRec.GetBlockReferenceIds(True, False)
+                                End If
+                                newNode.mbtrData = missingData
+
+                                nodeBase.AddNewNode(newNode)
                             End If
-                            newNode.mbtrData = missingData
-
-                            nodeBase.AddNewNode(newNode)
                         End If
-                    End If
-                ElseIf Not IsNothing(xrNode.Database) Then
-                    'store relations for a future use
-                    If Not xrNode.IsNested Then
-                        ' relations keeps the first host seen for each direct xref file. Later
-                        ' hosts of the same file are ignored.
-                        If Not relations.ContainsKey(xrNode.Database.Filename) Then
-                            relations.Add(xrNode.Database.Filename, drawingFilePath)
-                        End If
-                    End If
-
-                    'self is not included
-                    'NestingDepth==0 may be missing, discarded by evaluation in XrefTree.GetNestingLevel().
-                    If Not xrNode.Database.Filename.Equals(drawingFilePath) And Not xrNode.IsNested Then
-                        Dim childData As New XrefBTRData
-
-                        'these data should be extracted in the blockTableRecord, not in Database
-                        childData.mbtrId = xrNode.BlockTableRecordId
-                        childData.mxrefStatus = xrNode.XrefStatus
-
-                        Dim btr As BlockTableRecord = t1.GetObject(xrNode.BlockTableRecordId, OpenMode.ForRead)
-                        If Not btr Is Nothing Then
-                            childData.mstrPath = btr.PathName ' Full path if xref is attached in detached our outside drawing path
-                            childData.mrefIds = btr.GetBlockReferenceIds(True, False) ' the entities, xref inserts, that reference the Xref
-                            childData.mbAttachment = btr.IsFromExternalReference
-                            childData.mbOverlay = btr.IsFromOverlayReference
+                    ElseIf Not IsNothing(xrNode.Database) Then
+                        'store relations for a future use
+                        If Not xrNode.IsNested Then
+                            ' relations keeps the first host seen for each direct xref file. Later
+                            ' hosts of the same file are ignored.
+                            If Not relations.ContainsKey(xrNode.Database.Filename) Then
+                                relations.Add(xrNode.Database.Filename, drawingFilePath)
+                            End If
                         End If
 
-                        ' This drawing is passed as the base node, so the child lands under
-                        ' the node just created for it.
-                        processXref(xrNode.Database.Filename, drawingFilePath, relations, Not xrNode.IsNested, childData)
-                    End If
-                End If
-            Next nodeCount
+                        'self is not included
+                        'NestingDepth==0 may be missing, discarded by evaluation in XrefTree.GetNestingLevel().
+                        If Not xrNode.Database.Filename.Equals(drawingFilePath) And Not xrNode.IsNested Then
+                            Dim childData As New XrefBTRData
 
-            t1.Commit()
-        End Using
+                            'these data should be extracted in the blockTableRecord, not in Database
+                            childData.mbtrId = xrNode.BlockTableRecordId
+                            childData.mxrefStatus = xrNode.XrefStatus
+
+                            Dim btr As BlockTableRecord = t1.GetObject(xrNode.BlockTableRecordId, OpenMode.ForRead)
+                            If Not btr Is Nothing Then
+                                childData.mstrPath = btr.PathName ' Full path if xref is attached in detached our outside drawing path
+                                childData.mrefIds = btr.GetBlockReferenceIds(True, False) ' the entities, xref inserts, that reference the Xref
+                                childData.mbAttachment = btr.IsFromExternalReference
+                                childData.mbOverlay = btr.IsFromOverlayReference
+                            End If
+
+                            ' This drawing is passed as the base node, so the child lands under
+                            ' the node just created for it.
+                            processXref(xrNode.Database.Filename, drawingFilePath, relations, Not xrNode.IsNested, childData)
+                        End If
+                    End If
+                Next nodeCount
+
+                t1.Commit()
+            End Using
 
         Finally
-        'Database is not in the model, close it for memory consumption reason
-        If bIsClosed Then
-            ' Only a side database opened above is closed and disposed, also when the scan
-            ' fails. An open document's database is left alone.
-            db.CloseInput(True)
-            db.Dispose()
-        End If
+            'Database is not in the model, close it for memory consumption reason
+            If bIsClosed Then
+                ' Only a side database opened above is closed and disposed, also when the scan
+                ' fails. An open document's database is left alone.
+                db.CloseInput(True)
+                db.Dispose()
+            End If
         End Try
     End Sub
 
@@ -1960,59 +1960,59 @@ Public Class dotNetToolboxCommands
 
         'get all references in RasterImageDef.GetImageDictionary, fill List
         ' The database is the active document's own, so it is not disposed here.
-            Using t1 As Transaction = db.TransactionManager.StartTransaction()
-                ' A drawing without images has no image dictionary. The list then stays empty,
-                ' and the selection below has nothing to attach to.
-                If RasterImageDef.GetImageDictionary(db).IsNull Then
-                    'no image definition dictionary
-                Else
-                    Dim imgDefiDictionary As DBDictionary = t1.GetObject(RasterImageDef.GetImageDictionary(db), OpenMode.ForRead)
+        Using t1 As Transaction = db.TransactionManager.StartTransaction()
+            ' A drawing without images has no image dictionary. The list then stays empty,
+            ' and the selection below has nothing to attach to.
+            If RasterImageDef.GetImageDictionary(db).IsNull Then
+                'no image definition dictionary
+            Else
+                Dim imgDefiDictionary As DBDictionary = t1.GetObject(RasterImageDef.GetImageDictionary(db), OpenMode.ForRead)
 
-                    For Each imgDefi As DBDictionaryEntry In imgDefiDictionary
-                        Dim data As New ImageRefData()
-                        Dim defId As ObjectId = imgDefi.Value
-                        Dim imgDef As RasterImageDef = t1.GetObject(defId, OpenMode.ForRead)
-                        Dim strKey As String = imgDef.SourceFileName
+                For Each imgDefi As DBDictionaryEntry In imgDefiDictionary
+                    Dim data As New ImageRefData()
+                    Dim defId As ObjectId = imgDefi.Value
+                    Dim imgDef As RasterImageDef = t1.GetObject(defId, OpenMode.ForRead)
+                    Dim strKey As String = imgDef.SourceFileName
 
-                        data.mstrSourceFile = imgDef.SourceFileName
-                        data.mbFound = False
-                        If imgDef.ActiveFileName <> "" Then
-                            data.mstrFullFileName = imgDef.ActiveFileName
-                            data.mbFound = True
+                    data.mstrSourceFile = imgDef.SourceFileName
+                    data.mbFound = False
+                    If imgDef.ActiveFileName <> "" Then
+                        data.mstrFullFileName = imgDef.ActiveFileName
+                        data.mbFound = True
+                    End If
+                    'list contains also File not found
+
+                    RetList.Add(New KeyValuePair(Of String, ImageRefData)(strKey, data))
+                Next
+            End If
+
+            ' Filter to link from RasterImages
+            Dim sTypes As TypedValue() = {New TypedValue(0, "IMAGE")}
+            Dim selFilter As SelectionFilter = New SelectionFilter(sTypes)
+            ' DXF code 0 filters by entity type. When no image exists, the status is not
+            ' OK and no handles are collected.
+            Dim allResults As PromptSelectionResult = ed.SelectAll(selFilter)
+            If (allResults.Status = PromptStatus.OK) Then
+                Dim selSet As SelectionSet = allResults.Value
+                For i As Integer = 0 To selSet.Count - 1
+                    Dim imgObj As RasterImage = t1.GetObject(selSet(i).ObjectId, OpenMode.ForRead)
+                    If Not imgObj Is Nothing Then
+                        Dim imgDef As RasterImageDef = t1.GetObject(imgObj.ImageDefId, OpenMode.ForRead)
+                        If Not imgDef Is Nothing Then
+                            'search in RetList
+                            For Each kvpItem As KeyValuePair(Of String, ImageRefData) In RetList
+                                ' Matching uses the exact source file name, so every
+                                ' definition sharing that name receives the handle.
+                                If kvpItem.Key = imgDef.SourceFileName Then
+                                    kvpItem.Value.mlstEntHandle.Add(imgObj.Handle.ToString)
+                                End If
+                            Next
                         End If
-                        'list contains also File not found
+                    End If
+                Next
+            End If
 
-                        RetList.Add(New KeyValuePair(Of String, ImageRefData)(strKey, data))
-                    Next
-                End If
-
-                ' Filter to link from RasterImages
-                Dim sTypes As TypedValue() = {New TypedValue(0, "IMAGE")}
-                Dim selFilter As SelectionFilter = New SelectionFilter(sTypes)
-                ' DXF code 0 filters by entity type. When no image exists, the status is not
-                ' OK and no handles are collected.
-                Dim allResults As PromptSelectionResult = ed.SelectAll(selFilter)
-                If (allResults.Status = PromptStatus.OK) Then
-                    Dim selSet As SelectionSet = allResults.Value
-                    For i As Integer = 0 To selSet.Count - 1
-                        Dim imgObj As RasterImage = t1.GetObject(selSet(i).ObjectId, OpenMode.ForRead)
-                        If Not imgObj Is Nothing Then
-                            Dim imgDef As RasterImageDef = t1.GetObject(imgObj.ImageDefId, OpenMode.ForRead)
-                            If Not imgDef Is Nothing Then
-                                'search in RetList
-                                For Each kvpItem As KeyValuePair(Of String, ImageRefData) In RetList
-                                    ' Matching uses the exact source file name, so every
-                                    ' definition sharing that name receives the handle.
-                                    If kvpItem.Key = imgDef.SourceFileName Then
-                                        kvpItem.Value.mlstEntHandle.Add(imgObj.Handle.ToString)
-                                    End If
-                                Next
-                            End If
-                        End If
-                    Next
-                End If
-
-                t1.Commit()
+            t1.Commit()
             End Using
 
         Return RetList
