@@ -27,15 +27,13 @@ Public Class dotNetToolboxCommands
         End Sub
     End Class
 
-    'Entity Reference class
+    ''' <summary>
+    ''' A node of the xref tree: one drawing file, its thumbnail and the data of the block record
+    ''' that attaches it. Node ids and depths are valid only after XrefTree.Enumerate.
+    ''' </summary>
     Public Class XrefNode
         Implements IDisposable
 
-        ''' <summary>
-        ''' A node of the xref tree: one drawing file, its thumbnail and the data of the block
-        ''' record that attaches it. Node ids and depths are valid only after
-        ''' XrefTree.Enumerate.
-        ''' </summary>
         Private miNodeId As Integer
         Public mstrFullFileName As String
         Public mstrBTRpath As String 'There can be Xrefs not attached to a BTR in the current drawing (old drawing, not purged)
